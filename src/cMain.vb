@@ -9,7 +9,6 @@ Imports System.Management.ManagementBaseObject
 Imports System.Reflection
 Imports System.Runtime
 
-Imports Microsoft.VisualBasic
 Imports System.Runtime.InteropServices
 Imports System.Runtime.InteropServices.Marshal
 Imports Microsoft.Office.Interop

@@ -1,0 +1,2 @@
+Public Class cAcadInterop
+End Class
