@@ -89,5 +89,8 @@ Public Module Program
 		Dim cad = CType(Application.AcadApplication, BricscadApp.AcadApplication)
 		Console.WriteLine("Double-click on row 3 zooms to ({0}, {1}) - ({2}, {3})", cad.ZoomLowerLeft(0), cad.ZoomLowerLeft(1), cad.ZoomUpperRight(0), cad.ZoomUpperRight(1))
 
+		CommandLine.Command("T")
+		Windows.Forms.Application.DoEvents()
+		Console.WriteLine("After T: " & String.Join(", ", {"A1", "B2", "C3", "D4"}.Select(Function(a) a & "=" & daten.Range(a).Text)))
 	End Sub
 End Module

@@ -343,6 +343,7 @@ Public Class cMain
 						tExcelWorkBook = tExcelApp.Workbooks.Open(AcadDocName.Replace(System.IO.Path.GetExtension(AcadDocName), ".xlsx"), ReadOnly:=False, IgnoreReadOnlyRecommended:=True)
 					End If
 				End If
+				tExcelSheet = CType(tExcelWorkBook.ActiveSheet, Excel.Worksheet)
 
 				' # Excel nach vorne holen
 				tExcelApp.Visible = True

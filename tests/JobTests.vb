@@ -118,4 +118,10 @@ Public Class JobTests
 		Assert.Equal({80.0, 30.0, 120.0, 70.0}, {cad.ZoomLowerLeft(0), cad.ZoomLowerLeft(1), cad.ZoomUpperRight(0), cad.ZoomUpperRight(1)})
 	End Sub
 
+	<Fact>
+	Public Sub CommandTWritesHugoOnTheDiagonal()
+		Dim sheet = Export()
+		CommandLine.Command("T")
+		Assert.Equal({"hugo", "hugo", "hugo", "hugo"}, {"A1", "B2", "C3", "D4"}.Select(Function(a) sheet.Range(a).Text))
+	End Sub
 End Class
