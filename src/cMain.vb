@@ -306,15 +306,19 @@ Public Class cMain
 					tExcelWorkBook = Nothing
 				End If
 				' # Wenn Excel noch lädt ein paar Sekunden pausieren
+				' A file still locked is tried again for about 5 seconds; then the export stops with
+				' the error.
 				Dim exceptionD As Boolean = False
+				Dim saveTries As Integer = 0
 				Do
 					exceptionD = False
 					Try
 						System.Threading.Thread.Sleep(50)
 						tExcelPack.SaveAs(tFile)
-					Catch ex As Exception
-					Finally
 						exceptionD = True
+					Catch ex As Exception
+						saveTries += 1
+						If saveTries = 100 Then Throw
 					End Try
 				Loop Until exceptionD
 
@@ -514,10 +518,15 @@ Public Class cMain
 
 					Dim timr As Excel.Range = tSheet.Range("B2:B" & MaxRow)
 					Dim cntR As Integer = timr.Rows.Count
-					For i As Integer = 1 To cntR
-						Dim hand(,) As Object = timr.Value
-						allHandles.Add(CType(hand(i, 1), String))
-					Next
+					' A one-cell range returns a scalar from Value instead of a 2-D array.
+					If cntR = 1 Then
+						allHandles.Add(CType(timr.Value, String))
+					Else
+						For i As Integer = 1 To cntR
+							Dim hand(,) As Object = timr.Value
+							allHandles.Add(CType(hand(i, 1), String))
+						Next
+					End If
 
 					pSetValList.Invoke(HandleList, AttNames, newvalues, allHandles)
 
@@ -650,7 +659,7 @@ Public Class cMain
 									' A missing attribute is only created for a non-empty value.
 									' The first block in the sheet's handle list that carries this
 									' tag serves as template for layer, height, style and
-									' placement.
+									' placement; without one, the value is left out.
 									If att Is Nothing Then
 										If newva <> String.Empty Then
 											If newva.ToUpper <> "%%DELETE%%" Then
@@ -665,7 +674,7 @@ Public Class cMain
 														Exit For
 													End If
 												Next
-												att = AddAtt2Block(pEnt, tempblk, ta, attNa)
+												If Not tempblk Is Nothing Then att = AddAtt2Block(pEnt, tempblk, ta, attNa)
 											End If
 										End If
 									End If
@@ -702,7 +711,8 @@ Public Class cMain
 	''' <summary>
 	''' Adds the tag's definition to the block's definition if no definition with that tag (compared
 	''' case-insensitively) exists yet. It then appends a new attribute reference with empty text,
-	''' which the caller fills. TemplateBlk's definition must contain the tag.
+	''' which the caller fills. Where TemplateBlk's definition lacks the tag, nothing is added and
+	''' Nothing is returned.
 	''' </summary>
 	Private Function AddAtt2Block(blk As Teigha.DatabaseServices.BlockReference, TemplateBlk As Teigha.DatabaseServices.BlockReference, ta As Teigha.DatabaseServices.Transaction, pattTag As String) As Teigha.DatabaseServices.AttributeReference
 		Dim bTemplateHasAttribute As Boolean = False
@@ -747,6 +757,7 @@ Public Class cMain
 			End If
 
 		End If
+		If pAttDefTemplate Is Nothing Then Return Nothing
 
 		' # Attribut einfügen
 		Dim pAttRef As Teigha.DatabaseServices.AttributeReference = New AttributeReference()

@@ -30,8 +30,13 @@ Public Class JobTests
 
 	<Fact>
 	Public Sub LoadAndExportWritesTheSelectedInsertsBesideTheDrawing()
+		' The workbook's place is taken for a moment, as by a file still locked: the save is tried again.
+		Dim xlsx = Path.ChangeExtension(doc.Name, ".xlsx")
+		Directory.CreateDirectory(xlsx)
+		Dim unlock = Threading.Tasks.Task.Delay(300).ContinueWith(Sub(t) Directory.Delete(xlsx))
 		doc.Editor.SetImpliedSelection({ins(0), ins(1)})
 		CommandLine.Command("Elements2Excel")
+		unlock.Wait()
 
 		Using written As New OfficeOpenXml.ExcelPackage(New FileInfo(Path.ChangeExtension(doc.Name, ".xlsx")))
 			Dim sheet = written.Workbook.Worksheets("Daten")
@@ -76,10 +81,20 @@ Public Class JobTests
 		Edit(sheet.Range("F2:G4"), New Object(,) {{"10", "a"}, {"20", Nothing}, {"30", "c"}})
 		Assert.Equal({"10", "a", "20", Nothing, "30", "c"}, {AttributeText(ins(0), "NR"), AttributeText(ins(0), "TXT"), AttributeText(ins(1), "NR"), AttributeText(ins(1), "TXT"), AttributeText(ins(2), "NR"), AttributeText(ins(2), "TXT")})
 
-		' No block in column B has the tag NOPE, so the row fails and the whole batch is discarded.
+		' No block in column B has the new tag NOPE: that cell is left out, the rest is written.
 		Edit(sheet.Range("I1"), "NOPE")
 		Edit(sheet.Range("F2:I2"), New Object(,) {{"11", "b", Nothing, "z"}})
-		Assert.Equal({"10", "a", Nothing}, {AttributeText(ins(0), "NR"), AttributeText(ins(0), "TXT"), AttributeText(ins(0), "NOPE")})
+		Assert.Equal({"11", "b", Nothing}, {AttributeText(ins(0), "NR"), AttributeText(ins(0), "TXT"), AttributeText(ins(0), "NOPE")})
+
+		' Row 3 now names the model space, which is no block, so the row fails and the whole batch is discarded.
+		Edit(sheet.Range("B3"), doc.Database.CurrentSpaceId.GetObject(OpenMode.ForRead).Handle.ToString())
+		Edit(sheet.Range("F2:F3"), New Object(,) {{"12"}, {"22"}})
+		Assert.Equal("11", AttributeText(ins(0), "NR"))
+
+		' With one block exported, its handle column B2:B2 is a single cell.
+		doc.Editor.SetImpliedSelection({ins(2)})
+		Edit(Export().Range("F2:G2"), New Object(,) {{"31", "e"}})
+		Assert.Equal({"31", "e"}, {AttributeText(ins(2), "NR"), AttributeText(ins(2), "TXT")})
 	End Sub
 
 	<Fact>
@@ -89,6 +104,11 @@ Public Class JobTests
 		Assert.Null(AttributeText(ins(0), "TXT"))
 		Assert.Equal({"NR"}, Tags(CType(ins(0).GetObject(OpenMode.ForRead), BlockReference).BlockTableRecord))
 		Assert.Equal("third", AttributeText(ins(2), "TXT"))
+
+		' Retyped, it has no definition left to be made from and is left out; later edits still go through.
+		Edit(sheet.Range("G2"), "back")
+		Edit(sheet.Range("G4"), "changed")
+		Assert.Equal({Nothing, "changed"}, {AttributeText(ins(0), "TXT"), AttributeText(ins(2), "TXT")})
 	End Sub
 
 	<Fact>
