@@ -126,6 +126,7 @@ Public Class cMain
 	Public Sub ExpElements()
 		' Show then Hide forces the hidden form to get a window handle. BeginInvoke needs that
 		' handle to marshal Excel's event calls back onto the thread that ran the command.
+		If Not FakeThreadform Is Nothing Then FakeThreadform.Dispose()
 		FakeThreadform = New System.Windows.Forms.Form
 		FakeThreadform.Show() : FakeThreadform.Hide()
 
@@ -145,6 +146,7 @@ Public Class cMain
 			threadID = System.Threading.Thread.CurrentThread.ManagedThreadId
 			TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcConnect()
 
+			RemoveHandler AppDomain.CurrentDomain.UnhandledException, AddressOf exep
 			AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf exep
 			AcadDoc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
 			AcadDocED = AcadDoc.Editor
@@ -321,6 +323,7 @@ Public Class cMain
 						If saveTries = 100 Then Throw
 					End Try
 				Loop Until exceptionD
+				tExcelPack.Dispose()
 
 				If tExcelApp Is Nothing Then
 					tExcelApp = New Microsoft.Office.Interop.Excel.Application
@@ -338,13 +341,13 @@ Public Class cMain
 					End Try
 				End If
 
-				' The .xls file is tried first, so an existing .xls beside the drawing is opened
-				' instead of the freshly written .xlsx.
+				' The freshly written .xlsx is tried first; an .xls beside the drawing is opened
+				' only where no .xlsx exists.
 				If Not (tExcelApp Is Nothing) And (tExcelWorkBook Is Nothing) Then
-					If IO.File.Exists(AcadDocName.Replace(System.IO.Path.GetExtension(AcadDocName), ".xls")) Then
-						tExcelWorkBook = tExcelApp.Workbooks.Open(AcadDocName.Replace(System.IO.Path.GetExtension(AcadDocName), ".xls"), ReadOnly:=False, IgnoreReadOnlyRecommended:=True)
-					ElseIf IO.File.Exists(AcadDocName.Replace(System.IO.Path.GetExtension(AcadDocName), ".xlsx")) Then
+					If IO.File.Exists(AcadDocName.Replace(System.IO.Path.GetExtension(AcadDocName), ".xlsx")) Then
 						tExcelWorkBook = tExcelApp.Workbooks.Open(AcadDocName.Replace(System.IO.Path.GetExtension(AcadDocName), ".xlsx"), ReadOnly:=False, IgnoreReadOnlyRecommended:=True)
+					ElseIf IO.File.Exists(AcadDocName.Replace(System.IO.Path.GetExtension(AcadDocName), ".xls")) Then
+						tExcelWorkBook = tExcelApp.Workbooks.Open(AcadDocName.Replace(System.IO.Path.GetExtension(AcadDocName), ".xls"), ReadOnly:=False, IgnoreReadOnlyRecommended:=True)
 					End If
 				End If
 				tExcelSheet = CType(tExcelWorkBook.ActiveSheet, Excel.Worksheet)
@@ -701,6 +704,7 @@ Public Class cMain
 			End If
 			Debug.Print("Fehler in 'SetVal': " & ex.Message)
 		Finally
+			If Not ta Is Nothing Then ta.Dispose()
 			If Not docLock Is Nothing Then
 				docLock.Dispose()
 				docLock = Nothing
