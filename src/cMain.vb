@@ -134,10 +134,6 @@ Public Class cMain
 
 		DebugFile = String.Concat(My.Application.Info.DirectoryPath, "\Debug.txt")
 
-		Dim assFile As New System.IO.FileInfo(System.Reflection.Assembly.GetExecutingAssembly.Location)
-
-		Dim doModal As Boolean = True
-
 		Dim docLock As Bricscad.ApplicationServices.DocumentLock = Nothing
 		Dim ta As Transaction = Nothing
 		Try
@@ -175,9 +171,7 @@ Public Class cMain
 				' The workbook sits beside the drawing with the extension swapped, e.g. "plan.dwg"
 				' becomes "plan.xlsx".
 				tFile = New FileInfo(AcadDocName.Replace(System.IO.Path.GetExtension(AcadDocName), ".xlsx"))
-				Dim tExcelPack As OfficeOpenXml.ExcelPackage
-				tExcelPack = Nothing
-				tExcelPack = New OfficeOpenXml.ExcelPackage
+				Dim tExcelPack As New OfficeOpenXml.ExcelPackage
 				' # Sheet findne, falls nicht vorhanden dann neues anfügen
 				Dim sheet As OfficeOpenXml.ExcelWorksheet = Nothing
 				If tExcelPack.Workbook.Worksheets.Any(Function(ws) ws.Name = "Daten") Then
@@ -285,7 +279,7 @@ Public Class cMain
 				sheet.Cells("A:ZZ").AutoFitColumns()
 				Try
 					' An open workbook with the same base name as the drawing holds a lock on the
-					' file. It is saved and closed so the new package can overwrite it.
+					' file. It is exceptionD and closed so the new package can overwrite it.
 					tExcelApp = CType(GetObject(, "Excel.Application"), Excel.Application)
 					' #Auflistung aller Mappen; um die mit der Textdatei assoziierte Arbeitmappe zu finden
 					For i = 1 To tExcelApp.Workbooks.Count
@@ -369,8 +363,7 @@ Public Class cMain
 			ta.Abort()
 
 		Catch ex As Exception
-			Dim xyz As System.Exception = ex
-			System.IO.File.AppendAllText(DebugFile, xyz.ToString)
+			System.IO.File.AppendAllText(DebugFile, ex.ToString)
 		Finally
 			If Not ta Is Nothing Then
 				ta.Dispose()
@@ -444,7 +437,7 @@ Public Class cMain
 			maxPoint(0) = pBlkRef.Position.X + 2 * dis
 			maxPoint(1) = pBlkRef.Position.Y + 2 * dis
 			' Cancel stays False, so Excel still enters cell edit mode after the zoom.
-			pAcadApp.ZoomWindow((minPoint), maxPoint)
+			pAcadApp.ZoomWindow(minPoint, maxPoint)
 			ta.Commit()
 		Catch ex As Exception
 
@@ -502,8 +495,8 @@ Public Class cMain
 								' Offsets are 1-based within each area. Example: an area starting
 								' at F3 with ii=2, iii=1 maps to row 4, column F; the handle comes
 								' from column B and the tag from row 1.
-								Dim handle As String = tSheet.Range("B" & CType(Target.Areas(i).Row + ii - 1, Integer)).Value
-								Dim AttNa As String = tSheet.Range(ExcelCnt(CType(Target.Areas(i).Column + iii - 1, Integer)) & 1).Value
+								Dim handle As String = tSheet.Range("B" & (Target.Areas(i).Row + ii - 1)).Value
+								Dim AttNa As String = tSheet.Range(ExcelCnt(Target.Areas(i).Column + iii - 1) & 1).Value
 								Dim newvalue As String = CType(Target.Areas(i).Value2(ii, iii), String)
 
 								' An emptied cell becomes "", which blanks an existing attribute
@@ -539,8 +532,8 @@ Public Class cMain
 					System.IO.File.AppendAllText(DebugFile, "Einzelne Zellen (" & Target.Count & ") wurden verändert: " & Target.Column & "/" & Target.Row)
 					Dim areCnt As Integer = Target.Areas.Count
 					For i = 1 To areCnt
-						Dim handle As String = tSheet.Range("B" & CType(Target.Areas(i).Row, Integer)).Value
-						Dim AttN As String = tSheet.Range(ExcelCnt(CType(Target.Areas(i).Column, Integer)) & 1).Value
+						Dim handle As String = tSheet.Range("B" & Target.Areas(i).Row).Value
+						Dim AttN As String = tSheet.Range(ExcelCnt(Target.Areas(i).Column) & 1).Value
 						Dim newvalue As String = CType(Target.Value, String)
 						If Not AttN Is Nothing Then
 							If newvalue Is Nothing Then newvalue = ""
@@ -571,8 +564,7 @@ Public Class cMain
 				ExportRunning = False
 			End If
 		Catch ex As Exception
-			Dim xyz As System.Exception = ex
-			System.IO.File.AppendAllText(DebugFile, xyz.ToString)
+			System.IO.File.AppendAllText(DebugFile, ex.ToString)
 			ExportRunning = False
 		Finally
 		End Try
@@ -733,7 +725,6 @@ Public Class cMain
 		Next
 		' # AttributeReference des Attributes der Vorlage holen wegen Defaultwerten und Transformationsmatrix
 		Dim tempBTR As Teigha.DatabaseServices.BlockTableRecord = CType(ta.GetObject(TemplateBlk.BlockTableRecord, OpenMode.ForWrite), BlockTableRecord)
-		Dim tempBlockRef As Teigha.DatabaseServices.BlockTableRecord = CType(ta.GetObject(TemplateBlk.BlockTableRecord, OpenMode.ForRead), BlockTableRecord)
 		Dim pAttDefTemplate As Teigha.DatabaseServices.AttributeDefinition = Nothing
 		For Each objID As ObjectId In tempBTR
 			Dim pEntity As Teigha.DatabaseServices.Entity = CType(ta.GetObject(objID, OpenMode.ForWrite), Entity)
