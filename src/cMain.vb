@@ -279,7 +279,7 @@ Public Class cMain
 				sheet.Cells("A:ZZ").AutoFitColumns()
 				Try
 					' An open workbook with the same base name as the drawing holds a lock on the
-					' file. It is exceptionD and closed so the new package can overwrite it.
+					' file. It is saved and closed so the new package can overwrite it.
 					tExcelApp = CType(GetObject(, "Excel.Application"), Excel.Application)
 					' #Auflistung aller Mappen; um die mit der Textdatei assoziierte Arbeitmappe zu finden
 					For i = 1 To tExcelApp.Workbooks.Count
@@ -304,19 +304,19 @@ Public Class cMain
 				' # Wenn Excel noch lädt ein paar Sekunden pausieren
 				' A file still locked is tried again for about 5 seconds; then the export stops with
 				' the error.
-				Dim exceptionD As Boolean = False
+				Dim saved As Boolean = False
 				Dim saveTries As Integer = 0
 				Do
-					exceptionD = False
+					saved = False
 					Try
 						System.Threading.Thread.Sleep(50)
 						tExcelPack.SaveAs(tFile)
-						exceptionD = True
+						saved = True
 					Catch ex As Exception
 						saveTries += 1
 						If saveTries = 100 Then Throw
 					End Try
-				Loop Until exceptionD
+				Loop Until saved
 				tExcelPack.Dispose()
 
 				If tExcelApp Is Nothing Then
@@ -512,14 +512,14 @@ Public Class cMain
 
 					allHandles = New System.Collections.Specialized.StringCollection
 
-					Dim timr As Excel.Range = tSheet.Range("B2:B" & MaxRow)
-					Dim cntR As Integer = timr.Rows.Count
+					Dim handleRange As Excel.Range = tSheet.Range("B2:B" & MaxRow)
+					Dim cntR As Integer = handleRange.Rows.Count
 					' A one-cell range returns a scalar from Value instead of a 2-D array.
 					If cntR = 1 Then
-						allHandles.Add(CType(timr.Value, String))
+						allHandles.Add(CType(handleRange.Value, String))
 					Else
 						For i As Integer = 1 To cntR
-							Dim hand(,) As Object = timr.Value
+							Dim hand(,) As Object = handleRange.Value
 							allHandles.Add(CType(hand(i, 1), String))
 						Next
 					End If
@@ -540,15 +540,15 @@ Public Class cMain
 
 							allHandles = New System.Collections.Specialized.StringCollection
 
-							Dim timr As Excel.Range = tSheet.Range("B2:B" & MaxRow)
+							Dim handleRange As Excel.Range = tSheet.Range("B2:B" & MaxRow)
 							' A one-cell range returns a scalar from Value instead of a 2-D array,
 							' so a single block row needs its own branch.
-							If timr.Rows.Count = 1 Then
-								allHandles.Add(CType(timr.Value, String))
+							If handleRange.Rows.Count = 1 Then
+								allHandles.Add(CType(handleRange.Value, String))
 							Else
-								Dim cntR As Integer = timr.Rows.Count
+								Dim cntR As Integer = handleRange.Rows.Count
 								For ia As Integer = 1 To cntR
-									Dim hand(,) As Object = timr.Value
+									Dim hand(,) As Object = handleRange.Value
 									allHandles.Add(CType(hand(ia, 1), String))
 								Next
 							End If
@@ -711,7 +711,7 @@ Public Class cMain
 	''' Nothing is returned.
 	''' </summary>
 	Private Function AddAtt2Block(blk As Teigha.DatabaseServices.BlockReference, TemplateBlk As Teigha.DatabaseServices.BlockReference, ta As Teigha.DatabaseServices.Transaction, pattTag As String) As Teigha.DatabaseServices.AttributeReference
-		Dim bTemplateHasAttribute As Boolean = False
+		Dim bBlockHasAttribute As Boolean = False
 		' # BlockTableRecords lesen und prüfen ob Attributdefinition bereits existiert
 		Dim pBTR As Teigha.DatabaseServices.BlockTableRecord = CType(ta.GetObject(blk.BlockTableRecord, OpenMode.ForWrite), BlockTableRecord)
 		For Each objID As ObjectId In pBTR
@@ -719,7 +719,7 @@ Public Class cMain
 			If TypeOf pEntity Is AttributeDefinition Then
 				Dim attdef As Teigha.DatabaseServices.AttributeDefinition = CType(pEntity, AttributeDefinition)
 				If attdef.Tag.ToLower = pattTag.ToLower Then
-					bTemplateHasAttribute = True
+					bBlockHasAttribute = True
 				End If
 			End If
 		Next
@@ -739,7 +739,7 @@ Public Class cMain
 
 		' # Template-Attributdefinition eintragen, falls noch nicht vorhanden
 		If (Not pAttDefTemplate Is Nothing) Then
-			If Not bTemplateHasAttribute Then
+			If Not bBlockHasAttribute Then
 				Dim att As Teigha.DatabaseServices.AttributeDefinition = New AttributeDefinition()
 				att.Tag = pattTag
 				att.Layer = pAttDefTemplate.Layer
